@@ -1,0 +1,4 @@
+Public Enum ContentType
+    Vol
+    Chapter
+End Enum
