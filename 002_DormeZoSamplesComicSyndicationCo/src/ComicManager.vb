@@ -334,7 +334,7 @@ Public NotInheritable Class ComicManager
             Throw New ArgumentNullException("pictureId")
         End If
 
-        Return Provider.GetPictureFromChapter(comicId, volId, pictureId)
+        Return Provider.GetPictureFromVol(comicId, volId, pictureId)
 
     End Function
 

@@ -1,0 +1,93 @@
+Namespace My.Resources
+    
+    '''<summary>
+    '''  A strongly-typed resource class, for looking up localized strings, etc.
+    '''</summary>
+    <Global.System.CodeDom.Compiler.GeneratedCodeAttribute("System.Resources.Tools.StronglyTypedResourceBuilder", "2.0.0.0"),  _
+     Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
+     Global.System.Runtime.CompilerServices.CompilerGeneratedAttribute()>  _
+    Friend Class FileSystemComicProvider
+        
+        Private Shared resourceMan As Global.System.Resources.ResourceManager
+        
+        Private Shared resourceCulture As Global.System.Globalization.CultureInfo
+        
+        <Global.System.Diagnostics.CodeAnalysis.SuppressMessageAttribute("Microsoft.Performance", "CA1811:AvoidUncalledPrivateCode")>  _
+        Friend Sub New()
+            MyBase.New
+        End Sub
+        
+        '''<summary>
+        '''  Returns the cached ResourceManager instance used by this class.
+        '''</summary>
+        <Global.System.ComponentModel.EditorBrowsableAttribute(Global.System.ComponentModel.EditorBrowsableState.Advanced)>  _
+        Friend Shared ReadOnly Property ResourceManager() As Global.System.Resources.ResourceManager
+            Get
+                If Object.ReferenceEquals(resourceMan, Nothing) Then
+                    Dim temp As Global.System.Resources.ResourceManager = New Global.System.Resources.ResourceManager("DormeZo.Samples.ComicSyndication.ComicProvider.FileSystemComicProvider", GetType(FileSystemComicProvider).Assembly)
+                    resourceMan = temp
+                End If
+                Return resourceMan
+            End Get
+        End Property
+        
+        '''<summary>
+        '''  Overrides the current thread's CurrentUICulture property for all
+        '''  resource lookups using this strongly typed resource class.
+        '''</summary>
+        <Global.System.ComponentModel.EditorBrowsableAttribute(Global.System.ComponentModel.EditorBrowsableState.Advanced)>  _
+        Friend Shared Property Culture() As Global.System.Globalization.CultureInfo
+            Get
+                Return resourceCulture
+            End Get
+            Set
+                resourceCulture = value
+            End Set
+        End Property
+        
+        '''<summary>
+        '''  Looks up a localized string similar to the resource ComicsPathNotSet.
+        '''</summary>
+        Friend Shared ReadOnly Property ComicsPathNotSet() As String
+            Get
+                Return ResourceManager.GetString("ComicsPathNotSet", resourceCulture)
+            End Get
+        End Property
+        
+        '''<summary>
+        '''  Looks up a localized string similar to the resource ComicsPathNotExists.
+        '''</summary>
+        Friend Shared ReadOnly Property ComicsPathNotExists() As String
+            Get
+                Return ResourceManager.GetString("ComicsPathNotExists", resourceCulture)
+            End Get
+        End Property
+        
+        '''<summary>
+        '''  Looks up a localized string similar to the resource ComicTitle.
+        '''</summary>
+        Friend Shared ReadOnly Property ComicTitle() As String
+            Get
+                Return ResourceManager.GetString("ComicTitle", resourceCulture)
+            End Get
+        End Property
+        
+        '''<summary>
+        '''  Looks up a localized string similar to the resource ChapterTitle.
+        '''</summary>
+        Friend Shared ReadOnly Property ChapterTitle() As String
+            Get
+                Return ResourceManager.GetString("ChapterTitle", resourceCulture)
+            End Get
+        End Property
+        
+        '''<summary>
+        '''  Looks up a localized string similar to the resource VolTitle.
+        '''</summary>
+        Friend Shared ReadOnly Property VolTitle() As String
+            Get
+                Return ResourceManager.GetString("VolTitle", resourceCulture)
+            End Get
+        End Property
+    End Class
+End Namespace
