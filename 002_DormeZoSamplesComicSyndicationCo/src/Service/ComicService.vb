@@ -66,6 +66,10 @@ Namespace Global.DormeZo.Samples.ComicSyndication
             Return New Uri(baseUri.AbsoluteUri.TrimEnd("/"c) & "/comics/" & String.Join("/", From s In segments Select Uri.EscapeDataString(s)))
         End Function
 
+        ''' <summary>
+        ''' The entries are made here, while the request's context that MakeUrl reads still exists;
+        ''' the feed is written after the operation returns.
+        ''' </summary>
         Private Shared Function MakeFeed(ByVal title As String, ByVal items As IEnumerable(Of SyndicationItem)) As Atom10FeedFormatter
             Return New Atom10FeedFormatter(New SyndicationFeed(title, Nothing, Nothing, items.ToList()))
         End Function
