@@ -63,6 +63,8 @@ Public Class ComicProviderTests
         Assert.Null(provider.GetComicChapterById("Comic B", "Chapter1"))
         Assert.Null(provider.GetPictureFromVol("Comic A", "Vol1", "page9.png"))
         Assert.Null(provider.GetPictureFromChapter("Comic A", "Chapter1", ""))
+        Assert.Null(provider.GetComicById(".."))
+        Assert.Null(provider.GetPictureFromChapter("Comic A", "Chapter1", "..;..;%2e%2e;Tests.dll"))
     End Sub
 
     <Fact>

@@ -23,8 +23,9 @@ Public MustInherit Class ComicProvider
   Protected Friend Function GetNoImage() As Uri
     Dim imagePath As String = Path.Combine(Path.GetTempPath, "noimage.png")
     If Not File.Exists(imagePath) Then
-      Dim NewImage As System.Drawing.Bitmap = My.Resources.ComicProvider.NoImage
-      NewImage.Save(imagePath, System.Drawing.Imaging.ImageFormat.Png)
+      Using NewImage As System.Drawing.Bitmap = My.Resources.ComicProvider.NoImage
+        NewImage.Save(imagePath, System.Drawing.Imaging.ImageFormat.Png)
+      End Using
     End If
 
     ' Points at the temp copy on disk, not at the embedded resource.
@@ -35,9 +36,8 @@ Public MustInherit Class ComicProvider
     ' determine the filetype                         
     Dim Ext As String = IO.Path.GetExtension(filename)
 
-    ' Matching is case-sensitive, so ".JPG", ".jpeg" or a name with no extension returns the
-    ' empty string.
-    Select Case Ext
+    ' Matching ignores case; ".jpeg" or a name with no extension returns the empty string.
+    Select Case Ext.ToLowerInvariant()
       Case ".jpg"
         Return "image/jpeg"
       Case ".png"

@@ -20,10 +20,13 @@ Public Partial Class MainForm
 
     ''' <summary>
     ''' Closing the host raises Closed, which updates the menu and tray icon before the form closes.
+    ''' A faulted host cannot be closed, only aborted.
     ''' </summary>
     Private Sub exitMenu_Click(ByVal sender As Object, ByVal e As System.EventArgs)
         ' Close the host if it isn't closed already...
-        If host.State <> System.ServiceModel.CommunicationState.Closed Then
+        If host.State = System.ServiceModel.CommunicationState.Faulted Then
+            host.Abort()
+        ElseIf host.State <> System.ServiceModel.CommunicationState.Closed Then
             host.Close()
         End If
 
@@ -69,8 +72,16 @@ Public Partial Class MainForm
     End Sub
 
     Private Sub MainForm_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles MyBase.Load
-        ' Open the WCF host
-        Me.host.Open()
+        Try
+            ' Open the WCF host
+            Me.host.Open()
+        Catch ex As Exception
+            ' A host that failed to open is aborted, which raises Closed and enables Start again
+            Me.host.Abort()
+
+            ' Operator notification
+            MessageBox.Show(ex.Message)
+        End Try
     End Sub
 
     Private Sub OnServiceHostClosed(ByVal sender As Object, ByVal e As System.EventArgs)
@@ -126,6 +137,9 @@ Public Partial Class MainForm
             ' Open the host
             Me.host.Open()
         Catch ex As Exception
+            ' A host that failed to open is aborted, which raises Closed and enables Start again
+            Me.host.Abort()
+
             ' Operator notification
             MessageBox.Show(ex.Message)
         End Try

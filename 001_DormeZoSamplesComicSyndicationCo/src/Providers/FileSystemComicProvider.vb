@@ -77,6 +77,13 @@ Namespace Providers
             Return basePath & IO.Path.DirectorySeparatorChar
         End Function
 
+        ''' <summary>
+        ''' Whether path, once resolved, lies inside folder, so that no id leads out of the comics folder.
+        ''' </summary>
+        Private Shared Function IsInFolder(ByVal folder As String, ByVal path As String) As Boolean
+            Return IO.Path.GetFullPath(path).StartsWith(MakeBasePath(IO.Path.GetFullPath(folder)))
+        End Function
+
         Private Sub SetItemBase(ByVal basePath As String, ByVal di As IO.DirectoryInfo, ByVal item As ItemBase)
             Dim basePathUri As New Uri(MakeBasePath(basePath))
             Dim itemUri As New Uri(di.FullName)
@@ -84,7 +91,7 @@ Namespace Providers
 
             relativeItemUri = basePathUri.MakeRelativeUri(itemUri)
 
-            Dim id As String = Web.HttpUtility.UrlDecode(relativeItemUri.ToString())
+            Dim id As String = Uri.UnescapeDataString(relativeItemUri.ToString())
 
             item.Id = id
             item.Title = di.Name
@@ -129,7 +136,9 @@ Namespace Providers
             End With
 
             Dim images = From x As IO.FileInfo In di.GetFiles _
-                                 Where (x.Extension = ".jpg" OrElse x.Extension = ".png" OrElse x.Extension = ".gif" OrElse x.Extension = ".bmp")
+                                 Let extension = x.Extension.ToLowerInvariant() _
+                                 Where (extension = ".jpg" OrElse extension = ".png" OrElse extension = ".gif" OrElse extension = ".bmp") _
+                                 Select x
 
             For Each p As IO.FileInfo In images
                 ' make picture
@@ -185,9 +194,9 @@ Namespace Providers
             If comicId.IsNotNullOrEmpty Then
                 Dim convertedID As String = comicId.Replace(";", "/")
                 Dim comicUri As New Uri(New Uri(MakeBasePath(ComicsPath), UriKind.Absolute), New Uri(convertedID, UriKind.Relative))
-                Dim path As String = Web.HttpUtility.UrlDecode(comicUri.AbsolutePath)
+                Dim path As String = Uri.UnescapeDataString(comicUri.AbsolutePath)
 
-                If Not IO.Directory.Exists(path) Then
+                If Not IO.Directory.Exists(path) OrElse Not IsInFolder(ComicsPath, path) Then
                     Return Nothing
                 End If
                 Return MakeComic(path)
@@ -199,17 +208,17 @@ Namespace Providers
             If comicId.IsNotNullOrEmpty AndAlso chapterId.IsNotNullOrEmpty Then
                 Dim convertedID As String = comicId.Replace(";", "/")
                 Dim comicUri As New Uri(New Uri(MakeBasePath(ComicsPath), UriKind.Absolute), New Uri(convertedID, UriKind.Relative))
-                Dim comicPath As String = Web.HttpUtility.UrlDecode(comicUri.AbsolutePath)
+                Dim comicPath As String = Uri.UnescapeDataString(comicUri.AbsolutePath)
 
-                If Not IO.Directory.Exists(comicPath) Then
+                If Not IO.Directory.Exists(comicPath) OrElse Not IsInFolder(ComicsPath, comicPath) Then
                     Return Nothing
                 End If
 
                 Dim convertedPictureId As String = chapterId.Replace(";", "/")
                 Dim pictureUri As New Uri(New Uri(MakeBasePath(comicPath), UriKind.Absolute), New Uri(convertedPictureId, UriKind.Relative))
-                Dim path As String = Web.HttpUtility.UrlDecode(pictureUri.AbsolutePath)
+                Dim path As String = Uri.UnescapeDataString(pictureUri.AbsolutePath)
 
-                If Not IO.Directory.Exists(path) Then
+                If Not IO.Directory.Exists(path) OrElse Not IsInFolder(comicPath, path) Then
                     Return Nothing
                 End If
 
@@ -226,9 +235,9 @@ Namespace Providers
             If comicId.IsNotNullOrEmpty Then
                 Dim convertedID As String = comicId.Replace(";", "/")
                 Dim comicUri As New Uri(New Uri(MakeBasePath(ComicsPath), UriKind.Absolute), New Uri(convertedID, UriKind.Relative))
-                Dim comicPath As String = Web.HttpUtility.UrlDecode(comicUri.AbsolutePath)
+                Dim comicPath As String = Uri.UnescapeDataString(comicUri.AbsolutePath)
 
-                If Not IO.Directory.Exists(comicPath) Then
+                If Not IO.Directory.Exists(comicPath) OrElse Not IsInFolder(ComicsPath, comicPath) Then
                     Return returnList
                 End If
 
@@ -248,17 +257,17 @@ Namespace Providers
             If comicId.IsNotNullOrEmpty AndAlso volId.IsNotNullOrEmpty Then
                 Dim convertedID As String = comicId.Replace(";", "/")
                 Dim comicUri As New Uri(New Uri(MakeBasePath(ComicsPath), UriKind.Absolute), New Uri(convertedID, UriKind.Relative))
-                Dim comicPath As String = Web.HttpUtility.UrlDecode(comicUri.AbsolutePath)
+                Dim comicPath As String = Uri.UnescapeDataString(comicUri.AbsolutePath)
 
-                If Not IO.Directory.Exists(comicPath) Then
+                If Not IO.Directory.Exists(comicPath) OrElse Not IsInFolder(ComicsPath, comicPath) Then
                     Return Nothing
                 End If
 
                 Dim convertedVolumeId As String = volId.Replace(";", "/")
                 Dim volUri As New Uri(New Uri(MakeBasePath(comicPath), UriKind.Absolute), New Uri(convertedVolumeId, UriKind.Relative))
-                Dim path As String = Web.HttpUtility.UrlDecode(volUri.AbsolutePath)
+                Dim path As String = Uri.UnescapeDataString(volUri.AbsolutePath)
 
-                If Not IO.Directory.Exists(path) Then
+                If Not IO.Directory.Exists(path) OrElse Not IsInFolder(comicPath, path) Then
                     Return Nothing
                 End If
 
@@ -275,9 +284,9 @@ Namespace Providers
             If comicId.IsNotNullOrEmpty Then
                 Dim convertedID As String = comicId.Replace(";", "/")
                 Dim comicUri As New Uri(New Uri(MakeBasePath(ComicsPath), UriKind.Absolute), New Uri(convertedID, UriKind.Relative))
-                Dim comicPath As String = Web.HttpUtility.UrlDecode(comicUri.AbsolutePath)
+                Dim comicPath As String = Uri.UnescapeDataString(comicUri.AbsolutePath)
 
-                If Not IO.Directory.Exists(comicPath) Then
+                If Not IO.Directory.Exists(comicPath) OrElse Not IsInFolder(ComicsPath, comicPath) Then
                     Return returnList
                 End If
 
@@ -297,25 +306,25 @@ Namespace Providers
             If comicId.IsNotNullOrEmpty AndAlso chapterId.IsNotNullOrEmpty AndAlso pictureId.IsNotNullOrEmpty Then
                 Dim convertedID As String = comicId.Replace(";", "/")
                 Dim comicUri As New Uri(New Uri(MakeBasePath(ComicsPath), UriKind.Absolute), New Uri(convertedID, UriKind.Relative))
-                Dim comicPath As String = Web.HttpUtility.UrlDecode(comicUri.AbsolutePath)
+                Dim comicPath As String = Uri.UnescapeDataString(comicUri.AbsolutePath)
 
-                If Not IO.Directory.Exists(comicPath) Then
+                If Not IO.Directory.Exists(comicPath) OrElse Not IsInFolder(ComicsPath, comicPath) Then
                     Return Nothing
                 End If
 
                 Dim convertedChapterId As String = chapterId.Replace(";", "/")
                 Dim volUri As New Uri(New Uri(MakeBasePath(comicPath), UriKind.Absolute), New Uri(convertedChapterId, UriKind.Relative))
-                Dim chapterPath As String = Web.HttpUtility.UrlDecode(volUri.AbsolutePath)
+                Dim chapterPath As String = Uri.UnescapeDataString(volUri.AbsolutePath)
 
-                If Not IO.Directory.Exists(chapterPath) Then
+                If Not IO.Directory.Exists(chapterPath) OrElse Not IsInFolder(comicPath, chapterPath) Then
                     Return Nothing
                 End If
 
                 Dim convertedPictureId As String = pictureId.Replace(";", "/")
                 Dim pictureUri As New Uri(New Uri(MakeBasePath(chapterPath), UriKind.Absolute), New Uri(convertedPictureId, UriKind.Relative))
-                Dim fullPicturePath As String = Web.HttpUtility.UrlDecode(pictureUri.AbsolutePath)
+                Dim fullPicturePath As String = Uri.UnescapeDataString(pictureUri.AbsolutePath)
 
-                If Not IO.File.Exists(fullPicturePath) Then
+                If Not IO.File.Exists(fullPicturePath) OrElse Not IsInFolder(chapterPath, fullPicturePath) Then
                     Return Nothing
                 End If
 
@@ -331,25 +340,25 @@ Namespace Providers
             If comicId.IsNotNullOrEmpty AndAlso volId.IsNotNullOrEmpty AndAlso pictureId.IsNotNullOrEmpty Then
                 Dim convertedID As String = comicId.Replace(";", "/")
                 Dim comicUri As New Uri(New Uri(MakeBasePath(ComicsPath), UriKind.Absolute), New Uri(convertedID, UriKind.Relative))
-                Dim comicPath As String = Web.HttpUtility.UrlDecode(comicUri.AbsolutePath)
+                Dim comicPath As String = Uri.UnescapeDataString(comicUri.AbsolutePath)
 
-                If Not IO.Directory.Exists(comicPath) Then
+                If Not IO.Directory.Exists(comicPath) OrElse Not IsInFolder(ComicsPath, comicPath) Then
                     Return Nothing
                 End If
 
                 Dim convertedVolumeId As String = volId.Replace(";", "/")
                 Dim volUri As New Uri(New Uri(MakeBasePath(comicPath), UriKind.Absolute), New Uri(convertedVolumeId, UriKind.Relative))
-                Dim volPath As String = Web.HttpUtility.UrlDecode(volUri.AbsolutePath)
+                Dim volPath As String = Uri.UnescapeDataString(volUri.AbsolutePath)
 
-                If Not IO.Directory.Exists(volPath) Then
+                If Not IO.Directory.Exists(volPath) OrElse Not IsInFolder(comicPath, volPath) Then
                     Return Nothing
                 End If
 
                 Dim convertedPictureId As String = pictureId.Replace(";", "/")
                 Dim pictureUri As New Uri(New Uri(MakeBasePath(volPath), UriKind.Absolute), New Uri(convertedPictureId, UriKind.Relative))
-                Dim fullPicturePath As String = Web.HttpUtility.UrlDecode(pictureUri.AbsolutePath)
+                Dim fullPicturePath As String = Uri.UnescapeDataString(pictureUri.AbsolutePath)
 
-                If Not IO.File.Exists(fullPicturePath) Then
+                If Not IO.File.Exists(fullPicturePath) OrElse Not IsInFolder(volPath, fullPicturePath) Then
                     Return Nothing
                 End If
 
