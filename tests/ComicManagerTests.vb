@@ -50,6 +50,7 @@ Public Class ComicManagerTests
     <InlineData("<DefaultProvider value=""Other""/><Providers>" & FileSystemProvider & "comicsPath=""comics""/></Providers>", "ConfigurationErrorsException: You must specify a default provider for the feature.")>
     <InlineData("<DefaultProvider value=""FileSystem""/><Providers>" & FileSystemProvider & "/></Providers>", "ProviderException: The comicsPath attribute of the provider is not set.")>
     Public Sub ASetupFaultFailsAndIsThrownAgainOnLaterCalls(ByVal comicService As String, ByVal exception As String)
+        Dim comics As String = ComicsFolder.Root
         Dim configFile As String = Path.GetTempFileName()
         File.WriteAllText(configFile, "<configuration><configSections><section name=""comicService"" type=""DormeZo.Samples.ComicSyndication.Configuration.ComicServiceSection, DormeZo.Samples.ComicSyndication""/></configSections>" & _
                                       "<comicService>" & comicService & "</comicService></configuration>")
