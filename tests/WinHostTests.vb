@@ -5,11 +5,18 @@ Imports DormeZo.Samples.WinHost
 Public Class WinHostTests
 
     ''' <summary>
-    ''' Asserts the tray's text, the enabled Start and Stop items, and the service's answer.
+    ''' Asserts the tray's text and the enabled Start and Stop items.
     ''' </summary>
-    Private Shared Sub AssertState(ByVal tray As NotifyIcon, ByVal text As String, ByVal running As Boolean)
+    Private Shared Sub AssertTray(ByVal tray As NotifyIcon, ByVal text As String, ByVal running As Boolean)
         Assert.Equal(text, tray.Text)
         Assert.Equal({Not running, running}, {tray.ContextMenu.MenuItems(0).Enabled, tray.ContextMenu.MenuItems(1).Enabled})
+    End Sub
+
+    ''' <summary>
+    ''' Asserts the tray as AssertTray does, and the service's answer.
+    ''' </summary>
+    Private Shared Sub AssertState(ByVal tray As NotifyIcon, ByVal text As String, ByVal running As Boolean)
+        AssertTray(tray, text, running)
         Assert.Equal(If(running, HttpStatusCode.OK, CType(Nothing, HttpStatusCode?)), StatusOf("comics"))
     End Sub
 
@@ -61,10 +68,10 @@ Public Class WinHostTests
         Dim menu As Menu.MenuItemCollection = tray.ContextMenu.MenuItems
 
         Assert.Equal(1, MessageBoxesShownBy(Sub() form.Show()))
-        Assert.Equal({"Service is stopped", "True", "False"}, {tray.Text, menu(0).Enabled.ToString(), menu(1).Enabled.ToString()})
+        AssertTray(tray, "Service is stopped", False)
 
         Assert.Equal(1, MessageBoxesShownBy(Sub() menu(0).PerformClick()))
-        Assert.Equal({"Service is stopped", "True", "False"}, {tray.Text, menu(0).Enabled.ToString(), menu(1).Enabled.ToString()})
+        AssertTray(tray, "Service is stopped", False)
 
         portInUse.Stop()
         menu(0).PerformClick()
