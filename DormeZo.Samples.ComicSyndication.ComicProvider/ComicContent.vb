@@ -37,7 +37,7 @@ Public Class ComicContent
 
   'these protected constructor will only be used internally
   Protected Sub New(id As String, title As String, image As Uri, imageMimeType As String, itemUrl As Uri, dateCreated As DateTimeOffset, dateModified As DateTimeOffset, _
-                    contentType As ContentType, comicId As String, size As Integer, mimeType As String, itmes As List(Of Picture))
+                    contentType As ContentType, comicId As String, size As Integer, mimeType As String, items As List(Of Picture))
 
     MyBase.New(id, title, image, imageMimeType, itemUrl, dateCreated, dateModified)
 
@@ -47,7 +47,7 @@ Public Class ComicContent
     _mimeType = mimeType
     ' Keeps the passed list itself, so later changes made through either reference are seen by
     ' both.
-    _items = itmes
+    _items = items
   End Sub
 
   Public Property ComicId() As String

@@ -21,7 +21,7 @@ Namespace Providers
 #End Region
 
 #Region "Private members"
-        Private _comicPath As String
+        Private _comicsPath As String
 #End Region
 
 #Region "Properties"
@@ -30,7 +30,7 @@ Namespace Providers
         ''' </summary>
         Public ReadOnly Property ComicsPath() As String
             Get
-                Return _comicPath
+                Return _comicsPath
             End Get
         End Property
 #End Region
@@ -54,14 +54,14 @@ Namespace Providers
             End If
 
             Dim di As New IO.DirectoryInfo(comicsPath)
-            _comicPath = di.FullName
+            _comicsPath = di.FullName
         End Sub
 
         ''' <summary>
         ''' Returns all comics.
         ''' </summary>
         Public Overrides Function GetComics() As System.Collections.Generic.List(Of Comic)
-            Dim folders As ReadOnlyCollection(Of String) = My.Computer.FileSystem.GetDirectories(_comicPath, FileIO.SearchOption.SearchTopLevelOnly, "*")
+            Dim folders As ReadOnlyCollection(Of String) = My.Computer.FileSystem.GetDirectories(_comicsPath, FileIO.SearchOption.SearchTopLevelOnly, "*")
             Dim returnList As New List(Of Comic)
             For Each p As String In folders
                 returnList.Add(MakeComic(p))
@@ -124,13 +124,13 @@ Namespace Providers
 
         Private Function MakeContent(ByVal comicId As String, ByVal comicPath As String, ByVal type As ContentType, ByVal path As String) As ComicContent
             Dim di As IO.DirectoryInfo = My.Computer.FileSystem.GetDirectoryInfo(path)
-            Dim chapter As New ComicContent(type) With {.ComicId = comicId}
+            Dim content As New ComicContent(type) With {.ComicId = comicId}
 
 
             ' set base properties
-            SetItemBase(comicPath, di, chapter)
+            SetItemBase(comicPath, di, content)
 
-            With chapter
+            With content
                 .Size = 0
                 .MimeType = ""
             End With
@@ -142,25 +142,25 @@ Namespace Providers
 
             For Each p As IO.FileInfo In images
                 ' make picture
-                Dim newPicture As Picture = MakePicture(comicId, chapter.Id, di.FullName, chapter.ItemType, p)
+                Dim newPicture As Picture = MakePicture(comicId, content.Id, di.FullName, content.ItemType, p)
 
-                chapter.Items.Add(newPicture)
+                content.Items.Add(newPicture)
             Next
 
             Dim fi = images.FirstOrDefault
 
             If fi IsNot Nothing Then
-                chapter.Image = New Uri(fi.FullName)
-                chapter.ImageMimeType = GetMIMEType(fi.FullName)
+                content.Image = New Uri(fi.FullName)
+                content.ImageMimeType = GetMIMEType(fi.FullName)
             End If
 
             If type = ContentType.Chapter Then
-                chapter.Title = String.Format(My.Resources.FileSystemComicProvider.ChapterTitle, chapter.Title.Replace(STR_Chapter.Substring(0, STR_Chapter.Length - 1), "").Trim)
+                content.Title = String.Format(My.Resources.FileSystemComicProvider.ChapterTitle, content.Title.Replace(STR_Chapter.Substring(0, STR_Chapter.Length - 1), "").Trim)
             ElseIf type = ContentType.Vol Then
-                chapter.Title = String.Format(My.Resources.FileSystemComicProvider.VolTitle, chapter.Title.Replace(STR_Vol.Substring(0, STR_Vol.Length - 1), "").Trim)
+                content.Title = String.Format(My.Resources.FileSystemComicProvider.VolTitle, content.Title.Replace(STR_Vol.Substring(0, STR_Vol.Length - 1), "").Trim)
             End If
 
-            Return chapter
+            Return content
         End Function
 
         Private Function MakePicture(ByVal comicId As String, ByVal contentId As String, ByVal basepath As String, ByVal ItemType As ContentType, ByVal info As IO.FileInfo) As Picture
@@ -214,9 +214,9 @@ Namespace Providers
                     Return Nothing
                 End If
 
-                Dim convertedPictureId As String = chapterId.Replace(";", "/")
-                Dim pictureUri As New Uri(New Uri(MakeBasePath(comicPath), UriKind.Absolute), New Uri(convertedPictureId, UriKind.Relative))
-                Dim path As String = Uri.UnescapeDataString(pictureUri.AbsolutePath)
+                Dim convertedChapterId As String = chapterId.Replace(";", "/")
+                Dim chapterUri As New Uri(New Uri(MakeBasePath(comicPath), UriKind.Absolute), New Uri(convertedChapterId, UriKind.Relative))
+                Dim path As String = Uri.UnescapeDataString(chapterUri.AbsolutePath)
 
                 If Not IO.Directory.Exists(path) OrElse Not IsInFolder(comicPath, path) Then
                     Return Nothing
@@ -313,8 +313,8 @@ Namespace Providers
                 End If
 
                 Dim convertedChapterId As String = chapterId.Replace(";", "/")
-                Dim volUri As New Uri(New Uri(MakeBasePath(comicPath), UriKind.Absolute), New Uri(convertedChapterId, UriKind.Relative))
-                Dim chapterPath As String = Uri.UnescapeDataString(volUri.AbsolutePath)
+                Dim chapterUri As New Uri(New Uri(MakeBasePath(comicPath), UriKind.Absolute), New Uri(convertedChapterId, UriKind.Relative))
+                Dim chapterPath As String = Uri.UnescapeDataString(chapterUri.AbsolutePath)
 
                 If Not IO.Directory.Exists(chapterPath) OrElse Not IsInFolder(comicPath, chapterPath) Then
                     Return Nothing
