@@ -142,9 +142,7 @@ Namespace Providers
 
             For Each p As IO.FileInfo In images
                 ' make picture
-                Dim newPicture As Picture = MakePicture(comicId, content.Id, di.FullName, content.ItemType, p)
-
-                content.Items.Add(newPicture)
+                content.Items.Add(MakePicture(comicId, content.Id, di.FullName, content.ItemType, p))
             Next
 
             Dim fi = images.FirstOrDefault
@@ -222,9 +220,7 @@ Namespace Providers
                     Return Nothing
                 End If
 
-                Dim item = MakeContent(comicId, comicPath, ContentType.Chapter, path)
-
-                Return item
+                Return MakeContent(comicId, comicPath, ContentType.Chapter, path)
             End If
             Return Nothing
         End Function
@@ -244,9 +240,7 @@ Namespace Providers
                 Dim chapters As ReadOnlyCollection(Of String) = My.Computer.FileSystem.GetDirectories(comicPath, FileIO.SearchOption.SearchTopLevelOnly, STR_Chapter)
 
                 For Each c As String In chapters
-                    Dim item = MakeContent(comicId, comicPath, ContentType.Chapter, c)
-
-                    returnList.Add(item)
+                    returnList.Add(MakeContent(comicId, comicPath, ContentType.Chapter, c))
                 Next
             End If
 
@@ -271,9 +265,7 @@ Namespace Providers
                     Return Nothing
                 End If
 
-                Dim item = MakeContent(comicId, comicPath, ContentType.Vol, path)
-
-                Return item
+                Return MakeContent(comicId, comicPath, ContentType.Vol, path)
             End If
             Return Nothing
         End Function
@@ -293,9 +285,7 @@ Namespace Providers
                 Dim vols As ReadOnlyCollection(Of String) = My.Computer.FileSystem.GetDirectories(comicPath, FileIO.SearchOption.SearchTopLevelOnly, STR_Vol)
 
                 For Each p As String In vols
-                    Dim item = MakeContent(comicId, comicPath, ContentType.Vol, p)
-
-                    returnList.Add(item)
+                    returnList.Add(MakeContent(comicId, comicPath, ContentType.Vol, p))
                 Next
             End If
 
