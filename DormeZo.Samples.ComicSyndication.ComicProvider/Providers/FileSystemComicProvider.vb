@@ -135,10 +135,9 @@ Namespace Providers
                 .MimeType = ""
             End With
 
+            ' A picture is a file whose extension GetMIMEType knows.
             Dim images = From x As IO.FileInfo In di.GetFiles _
-                                 Let extension = x.Extension.ToLowerInvariant() _
-                                 Where (extension = ".jpg" OrElse extension = ".png" OrElse extension = ".gif" OrElse extension = ".bmp") _
-                                 Select x
+                                 Where GetMIMEType(x.Name) <> ""
 
             For Each p As IO.FileInfo In images
                 ' make picture
